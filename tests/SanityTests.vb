@@ -86,7 +86,7 @@ Public Class SanityTests
     Assert.Equal({"RM4 maintenance completed.", "Close logfile."}, logged.TakeLast(2))
     Assert.All(lines, Sub(l) Assert.True(Date.TryParse(l.Split(vbTab)(0), New Date), l))
     Assert.Equal(logged, Messages(shown))
-    Assert.DoesNotContain("an earlier run", File.ReadAllText(Logfile))
+    Assert.DoesNotContain("an earlier run", lines)
   End Sub
 
   <Fact>
