@@ -8,17 +8,21 @@ Public Class SanityTests
   Private ReadOnly Database As String = Folder & "tree.rmgc"
   Private ReadOnly Logfile As String = Folder & "sanity.log"
 
-  Private Shared Sub Xdotool(ParamArray args As String())
+  Private Shared Function Xdotool(ParamArray args As String()) As Boolean
     Using p = Process.Start(New ProcessStartInfo("xdotool", args) With {.RedirectStandardOutput = True})
       Assert.True(p.WaitForExit(30000), "xdotool " & String.Join(" ", args))
+      Return p.ExitCode = 0
     End Using
-  End Sub
+  End Function
 
   ''' <summary>
   ''' Answers the dialog of that title with the path, or cancels it when the path is Nothing.
   ''' </summary>
   Private Shared Sub Answer(title As String, path As String)
-    Xdotool("search", "--sync", "--name", title)
+    ' The search fails when a window closes while it looks, and then looks again. Keys sent before
+    ' the dialog shows are lost, so it waits until the dialog is visible.
+    Do Until Xdotool("search", "--sync", "--onlyvisible", "--name", title)
+    Loop
     If path Is Nothing Then
       Xdotool("key", "Escape")
     Else
