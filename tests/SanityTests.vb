@@ -21,8 +21,7 @@ Public Class SanityTests
   Private Shared Sub Answer(title As String, path As String)
     ' The search fails when a window closes while it looks, and then looks again. Keys sent before
     ' the dialog shows are lost, so it waits until the dialog is visible.
-    Do Until Xdotool("search", "--sync", "--onlyvisible", "--name", title)
-    Loop
+    Assert.True(Enumerable.Range(0, 10).Any(Function(i) Xdotool("search", "--sync", "--onlyvisible", "--name", title)), "no dialog " & title)
     If path Is Nothing Then
       Xdotool("key", "Escape")
     Else
