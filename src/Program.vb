@@ -99,24 +99,24 @@ Module Module1
         DETAILS = Nothing
 
         logfile.WriteLine("Finding unused place details...")
-        Dim DETAILS2 As New DataTable()
+        Dim UNUSEDDETAILS As New DataTable()
         dbcmd.CommandText = "SELECT p.PlaceID, p.Name FROM PlaceTable AS p LEFT OUTER JOIN EventTable AS e ON p.PlaceID=e.SiteID WHERE p.PlaceType=2 AND e.EventID ISNULL;"
         dbcn.Open()
-        DETAILS2.Load(dbcmd.ExecuteReader)
+        UNUSEDDETAILS.Load(dbcmd.ExecuteReader)
         dbcn.Close()
-        logfile.WriteLine(String.Format("Unused place details count = {0}.", DETAILS2.Rows.Count))
-        For Each dr As DataRow In DETAILS2.Rows
+        logfile.WriteLine(String.Format("Unused place details count = {0}.", UNUSEDDETAILS.Rows.Count))
+        For Each dr As DataRow In UNUSEDDETAILS.Rows
           logfile.WriteLine(dr("PlaceID").ToString & vbTab & dr("Name").ToString)
         Next
         logfile.WriteLine("Find unused place details step completed.")
 
-        If DETAILS2.Rows.Count <> 0 Then
+        If UNUSEDDETAILS.Rows.Count <> 0 Then
           logfile.WriteLine("Early exit pending.")
           logfile.Close()
           Return
         End If
 
-        DETAILS2 = Nothing
+        UNUSEDDETAILS = Nothing
 
         logfile.WriteLine("Finding unused places...")
         Dim PLACES As New DataTable()
@@ -160,26 +160,26 @@ Module Module1
         MEDIA = Nothing
 
         logfile.WriteLine("Finding duplicated media items...")
-        Dim MEDIA2 As New DataTable()
+        Dim DUPLICATES As New DataTable()
         ' For example, three rows with the same path and file give one result row with c=3.
         ' ItemArray(0) is that count.
         dbcmd.CommandText = "SELECT * FROM (SELECT count(MediaID) AS c, MediaPath, MediaFile FROM MultimediaTable GROUP BY MediaPath, MediaFile) WHERE c > 1;"
         dbcn.Open()
-        MEDIA2.Load(dbcmd.ExecuteReader)
+        DUPLICATES.Load(dbcmd.ExecuteReader)
         dbcn.Close()
-        logfile.WriteLine(String.Format("Duplicated media items count = {0}.", MEDIA2.Rows.Count))
-        For Each dr As DataRow In MEDIA2.Rows
+        logfile.WriteLine(String.Format("Duplicated media items count = {0}.", DUPLICATES.Rows.Count))
+        For Each dr As DataRow In DUPLICATES.Rows
           logfile.WriteLine(dr.ItemArray(0).ToString & vbTab & dr.ItemArray(1).ToString & vbTab & dr.ItemArray(2).ToString)
         Next
         logfile.WriteLine("Find duplicated media items step completed.")
 
-        If MEDIA2.Rows.Count <> 0 Then
+        If DUPLICATES.Rows.Count <> 0 Then
           logfile.WriteLine("Early exit pending.")
           logfile.Close()
           Return
         End If
 
-        MEDIA2 = Nothing
+        DUPLICATES = Nothing
         
         logfile.WriteLine("RM4 maintenance completed.")
 
